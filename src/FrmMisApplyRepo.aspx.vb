@@ -8,7 +8,7 @@ Imports ToolsFun.MsDbFun
 Imports ToolsFun.WebMsgFun
 Imports MyClassLibrary.DateFunLib
 Imports ToolsFun.WebDateFun
-Imports DB.CDCFun.DAT.BaseFun
+Imports DB.DALRIVIKFun.DAT.BaseFun
 Imports ExcelHelper.ExcelHelper
 Imports DB.Base.BIZ
 Imports InformationSecurityDefense
