@@ -64,6 +64,9 @@ case "${1:-}" in
     build
     trap stop EXIT
     start tests/TestData.sql
-    dotnet test tests/UISyneFenWeb.Tests.vbproj -nologo ;;
+    dotnet test tests/UISyneFenWeb.Tests.vbproj -nologo | tee "$run/test.log"
+    status=${PIPESTATUS[0]}
+    sed -n 's/.*Failed: *\([0-9]*\), Passed: *\([0-9]*\).*/\2 passed, \1 failed/p' "$run/test.log"
+    exit "$status" ;;
   *) echo "usage: bash run.sh start [data.sql ...] | stop | test"; exit 2 ;;
 esac

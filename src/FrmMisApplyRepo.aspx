@@ -83,6 +83,7 @@
         <asp:CheckBox ID="CBShowType" runat="server" Text="直接讀取付款資料" />
         <asp:Button ID="BtnSave" runat="server" Text="儲存群組文號" />
         <asp:DataGrid ID="DataGrid1" runat="server" AutoGenerateColumns="False" AllowPaging="True" PageSize="10">
+            <PagerStyle Mode="NumericPages" />
             <Columns>
                 <asp:BoundColumn DataField="PlanName" HeaderText="計畫" />
                 <asp:BoundColumn DataField="OulName" HeaderText="用途別" />

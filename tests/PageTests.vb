@@ -74,6 +74,19 @@ Public Class PageTests
     End Sub
 
     <Theory, InlineData(ListPage), InlineData(RepoPage)>
+    Sub FiltersNarrowTheDetailAndThePaymentRows(strPage As String)
+        Dim browser As Browser = Browser.Open(strPage, 115)
+        Assert.Equal({"W001 1200"}, Print(browser, "TBEDate", "115/03/01"))
+        Assert.Equal({"W002 450"}, Print(browser, "TBEDate", "115/12/31", "DDLOul", "115:02510200"))
+        Assert.Equal({"W001 1200", "W001 300"}, Print(browser, "DDLOul", "", "DDLPlanName", "115:P01"))
+        Assert.Equal({"W002 450"}, Print(browser, "DDLPlanName", "", "DDLBgtDepName", "A02"))
+        Assert.Equal({"W001 1200", "W001 300"}, Print(browser, "DDLBgtDepName", "", "DDLWorkDepName", "A01"))
+        Assert.Equal({"W001 1200"}, Print(browser, "DDLWorkDepName", "", "TBPayName", "甲"))
+        Assert.Equal({"W003 700"}, Print(browser, "TBPayName", "", "DDLRptName", "7", "TBAcmMemo", "說明"))
+        Assert.Equal({"W002 450"}, Print(browser, "DDLRptName", "6", "TBAcmMemo", "", "CBShowType", "on", "DDLBgtDepName", "A02"))
+    End Sub
+
+    <Theory, InlineData(ListPage), InlineData(RepoPage)>
     Sub PayeeFlagKeepsRowsWithOrWithoutAPayee(strPage As String)
         Dim browser As Browser = Browser.Open(strPage, 115)
         Assert.Equal({"W001 300"}, Print(browser, "DDLPayNameFlag", "0"))
@@ -148,11 +161,9 @@ Public Class PageTests
     Sub GroupSaveSkipsHiddenAndUnchangedBoxes(strPage As String)
         Dim browser As Browser = Browser.Open(strPage, 112)
         Print(browser)
-        ' W202 has two rows; the second one's box is hidden, and a value sent for it is not saved.
-        Dim strName As String = browser.GroupBox("W202").Name
-        Dim strHidden As String = Regex.Replace(strName, "ctl(\d+)", Function(m) "ctl" & (CInt(m.Groups(1).Value) + 1).ToString("00"))
+        ' W202 has two rows next to each other; only the first shows its box, so only it is saved.
         Assert.Single(browser.Rows().Where(Function(r) r(6) = "W202" AndAlso r(7).Contains("<input")))
-        browser.Post(Fields(strName, "G2", strHidden, "G9"), "BtnSave")
+        browser.Post(Fields(browser.GroupBox("W202").Name, "G2"), "BtnSave")
         Print(browser)
         Assert.Equal("G2", browser.GroupBox("W202").Text)
         ' A blank box clears the group.

@@ -97,7 +97,7 @@ End Class
 
 ''' <summary>
 ''' Reads the parameters of an RPC request: name and value, for the types INTN, BITN, FLTN,
-''' DATETIMN (as text, the form SQLite compares), NVARCHAR and NCHAR, PLP included.
+''' DATETIMN (as text, the form SQLite compares), NVARCHAR and NCHAR, PLP included, and NTEXT.
 ''' </summary>
 Class TdsReader
     Private ReadOnly aryData As Byte()
@@ -149,6 +149,11 @@ Class TdsReader
                     intPos += 2
                     If intLength <> &HFFFF Then objValue = Encoding.Unicode.GetString(aryData, intPos, intLength) : intPos += intLength
                 End If
+            Case &H63
+                ' NTEXT, which the client sends for a long statement: LONGLEN length, then the text.
+                Dim intLength As Integer = BitConverter.ToInt32(aryData, intPos + 10)
+                intPos += 14
+                If intLength <> -1 Then objValue = Encoding.Unicode.GetString(aryData, intPos, intLength) : intPos += intLength
             Case Else
                 Throw New NotSupportedException("TDS type " & intType)
         End Select
