@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.Globalization
 Imports ToolsFun.MsDbFun
 
 Namespace Global.DB.Base.BIZ

@@ -3,9 +3,6 @@
 ' SQL batches and sp_executesql calls), turns the T-SQL that this program sends into SQLite's
 ' dialect and runs it on one SQLite database file, one SQLite connection a client connection.
 ' Usage: SqlServerStandIn <port> <database file> [script.sql ...]; the scripts run first.
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
 
 Module Program
     Private strDbFile As String

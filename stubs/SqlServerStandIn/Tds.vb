@@ -1,5 +1,4 @@
 ' The TDS tokens that the SQL Server stand-in writes and the sp_executesql call it reads.
-Imports System.Globalization
 
 ''' <summary>
 ''' Collects the tokens of one reply and sends them as packets of type 4.
