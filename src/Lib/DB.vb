@@ -102,7 +102,7 @@ Namespace Global.DB.DALRIVIKFun.DAT
         ''' codes 0251..., 7: 04...). acmNoPrv holds the case number that actMain is keyed by.
         ''' Gives the table's name.
         ''' </summary>
-        Public Function CreatePayDetailTmpDT(ByVal strEDate As String, Optional ByVal strBDate As String = Nothing, Optional ByVal intYear As Integer = 0, Optional ByVal strOulCode As String = "", Optional ByVal strPlanCode As String = "", Optional ByVal parOption6 As Object = Nothing, Optional ByVal parOption7 As Object = Nothing, Optional ByVal strBgtDep As String = "", Optional ByVal strWorkDep As String = "", Optional ByVal strRptName As String = "", Optional ByVal strTableName As String = "##_TD", Optional ByVal cn As SqlConnection = Nothing) As String
+        Public Function CreatePayDetailTmpDT(ByVal strEDate As String, Optional ByVal parBDate As Object = Nothing, Optional ByVal intYear As Integer = 0, Optional ByVal strOulCode As String = "", Optional ByVal strPlanCode As String = "", Optional ByVal parOption6 As Object = Nothing, Optional ByVal parOption7 As Object = Nothing, Optional ByVal strBgtDep As String = "", Optional ByVal strWorkDep As String = "", Optional ByVal strRptName As String = "", Optional ByVal strTableName As String = "##_TD", Optional ByVal cn As SqlConnection = Nothing) As String
             Dim cm As New SqlCommand
             Dim strSql As String = " Drop Table If Exists " & strTableName & " ; " & vbCrLf _
                 & " Select PV.acmYear, PV.acmNo, IsNull(PV.acmNoPrv, PV.acmNo) As acmNoPrv, PV.acvNo, PV.acmNo1, PV.acvNo1, PV.acmNo2, PV.acvNo2 " & vbCrLf _
@@ -120,7 +120,6 @@ Namespace Global.DB.DALRIVIKFun.DAT
                 & " Where PV.acmYear = @parYear "
             cm.Parameters.AddWithValue("@parYear", intYear)
             If strEDate & "" <> "" Then strSql &= " And PV.acvDate <= @parEDate " : cm.Parameters.AddWithValue("@parEDate", ToolsFun.WebDateFun.StrToDate(strEDate))
-            If strBDate & "" <> "" Then strSql &= " And PV.acvDate >= @parBDate " : cm.Parameters.AddWithValue("@parBDate", ToolsFun.WebDateFun.StrToDate(strBDate))
             ' A code of the form "version:code" also narrows the outlay year to its version.
             For Each aryCode As String() In {New String() {strOulCode, "acvOutlayCode", "@parOulCode"}, New String() {strPlanCode, "acvPlanCode", "@parPlanCode"}}
                 If aryCode(0) & "" = "" Then Continue For
