@@ -38,6 +38,7 @@ http {
   server {
     listen 127.0.0.1:$web_port;
     root $top/src;
+    charset utf-8;
     location / {
       fastcgi_pass 127.0.0.1:$fcgi_port;
       include /etc/nginx/fastcgi_params;

@@ -7,6 +7,8 @@ Public Class Browser
     Private ReadOnly http As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer})
     Private strUrl As String
     Public Html As String
+    ''' <summary>The character set that the last post's answer declared.</summary>
+    Public CharSet As String
 
     ''' <summary>
     ''' Signs in through the sign-in stand-in with the ROC year, then opens the page.
@@ -49,6 +51,7 @@ Public Class Browser
         Next
         Dim response As HttpResponseMessage = http.PostAsync(strUrl, New FormUrlEncodedContent(dicForm)).Result
         strUrl = response.RequestMessage.RequestUri.ToString()
+        CharSet = response.Content.Headers.ContentType?.CharSet
         Html = response.Content.ReadAsStringAsync().Result
         Return Html
     End Function

@@ -185,6 +185,7 @@ Public Class PageTests
         Const Refusal As String = "您沒有權限進入此單元。"
         Dim browser As Browser = Browser.Open(strPage.Split("?"c)(0), 115)
         Assert.Contains(Refusal, browser.Html)
+        Assert.Equal("utf-8", browser.CharSet)
         Assert.DoesNotContain("DataGrid1", browser.Html)
         Assert.Contains(Refusal, browser.Visit(strPage.Split("="c)(0) & "=9999"))
         Assert.Contains("location.href='/SignIn.aspx?ReturnUrl=", New Browser().Visit(strPage))
