@@ -69,8 +69,8 @@ Public Class FrmListRptDtl
 
     ''' <summary>
     ''' "Where 1=2" returns no rows and only checks that RptGroupWordNum can be queried. A
-    ''' SqlException with the code below creates the table. Any other exception is swallowed so the
-    ''' page still loads.
+    ''' SqlException with number 208, a missing table, creates the table. Any other exception is
+    ''' swallowed so the page still loads.
     ''' </summary>
     Private Sub CheckGroupWordNumTable()
         Dim strSql As String
@@ -79,7 +79,7 @@ Public Class FrmListRptDtl
             ToolsFun.MsDbFun.GetDbTable(strSql)
         Catch sqlEx As SqlException
             '該SQL指令中未包含資料表[RptGroupWordNum] 欄位[
-            If sqlEx.ErrorCode = "-2146232060" Then
+            If sqlEx.Number = 208 Then
                 Dim CreateGroupWordNumTable As String
                 CreateGroupWordNumTable = Me.GetCreateGroupWordNumTableSql()
                 ToolsFun.MsDbFun.GetDbExec(CreateGroupWordNumTable)
@@ -351,11 +351,11 @@ Public Class FrmListRptDtl
 
                 If Defense_XSS.XSSHtmlEncode(TBAcmMemo.Text) <> Nothing Then
                     ' The memo is wrapped in % on both sides for a contains match.
-                    .Add(New SqlParameter("@parAcmMemo", "%" & Defense_XSS.XSSHtmlEncode(TBAcmMemo.Text) & "%"))
+                    .Add(New SqlParameter("@parAcmMemo", "%" & TBAcmMemo.Text & "%"))
                 End If
 
                 If Trim(TBPayName.Text) <> "" Then
-                    .Add(New SqlParameter("@parPayName", "%" & Defense_XSS.XSSHtmlEncode(TBPayName.Text) & "%"))
+                    .Add(New SqlParameter("@parPayName", "%" & TBPayName.Text & "%"))
                 End If
 
                 If Defense_XSS.XSSHtmlEncode(DDLStatus.SelectedValue) <> "" Then
@@ -364,8 +364,13 @@ Public Class FrmListRptDtl
             End With
 
         End With
-        ' The command runs on cn, the connection that created the temp table.
-        LoadDataSet = ToolsFun.MsDbFun.GetDbTable(cm)
+        ' The command runs on cn, the connection that created the temp table, and then cn is
+        ' closed.
+        Try
+            LoadDataSet = ToolsFun.MsDbFun.GetDbTable(cm)
+        Finally
+            ToolsFun.MsDbFun.CloseConn(cn)
+        End Try
     End Function
 
     Private Sub DataGrid1_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid1.ItemDataBound
@@ -395,14 +400,14 @@ Public Class FrmListRptDtl
 
         ' This is a ceiling division. For example, 45 rows with a page size of 20 gives 2, then 3
         ' because of the remainder of 5. If the data has shrunk since the last request, the
-        ' requested page is clamped to the last one.
+        ' requested page is clamped to the last one, or to the first when there are no rows.
         MaxPage = dt.Rows.Count \ DataGrid1.PageSize
         If (dt.Rows.Count Mod DataGrid1.PageSize) > 0 Then
             MaxPage += 1
         End If
 
         If e.NewPageIndex > (MaxPage - 1) Then
-            DataGrid1.CurrentPageIndex = MaxPage - 1
+            DataGrid1.CurrentPageIndex = Math.Max(MaxPage - 1, 0)
         End If
         DataGrid1.DataSource = dt
         DataGrid1.DataBind()
@@ -473,6 +478,7 @@ Public Class FrmListRptDtl
                 End If
             End If
         Next
+        ToolsFun.MsDbFun.CloseConn(cn)
 
     End Sub
 
@@ -514,10 +520,10 @@ Public Class FrmListRptDtl
 
 
         ' Both sides are limited to @parAcmYear inside the join. A payment matches on its previous
-        ' case number when present.
+        ' case number when present, and on the line's sub-case, payment year and payment number.
         strSql &= " From (actPay P Join actPayVisa PV On P.acmYear =@parAcmYear And PV.acmYear= @parAcmYear " _
                 & vbCrLf & " And P.acmYear =PV.acmYear And P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) " _
-                & vbCrLf & " And P.acpPayNo=PV.acpPayNo And P.acpPayNo=PV.acpPayNo) " _
+                & vbCrLf & " And P.acpPayNo=PV.acpPayNo And IsNull(P.acmNo1,0)=PV.acmNo1 And IsNull(P.acpPayYear,0)=PV.acpPayYear) " _
                 & vbCrLf & " Left Join ( actPay1 P1 Join actPayVisa1 PV1 On P1.acmYear =@parAcmYear And PV1.acmYear = @parAcmYear " _
                 & vbCrLf & "             And P1.acmYear =PV1.acmYear And P1.acmNo=IsNull(PV1.acmNoPrv, PV1.acmNo) And P1.acpPayNo=PV1.acpPayNo " _
                 & vbCrLf & "             And P1.acpPayNo1=PV1.acpPayNo1 ) " _
@@ -528,7 +534,7 @@ Public Class FrmListRptDtl
                 & vbCrLf & "  Left Join actMain M On M.acmYear=IsNull(PV1.acmYear, PV.acmYear) And M.acmNo=IsNull(IsNull(PV1.acmNoPrv, PV1.acmNo), IsNull(PV.acmNoprv, PV.acmNo)) " _
                 & vbCrLf & "  Left Join codPlanCode PN On PN.codCodever =IsNull(PV1.acvOutlayYear, PV.acvOutlayYear) and PN.plnPlanCode = IsNull(PV1.acvPlanCode, PV.acvPlanCode) " _
                 & vbCrLf & "  Left Join codOutlayCode O On   O.codCodever =IsNull(PV1.acvOutlayYear, PV.acvOutlayYear) and O.oulOutlayCode = IsNull(PV1.acvOutlayCode, PV.acvOutlayCode)  " _
-                & vbCrLf & "  Left Join RptGroupWordNum GW On GW.acmYear=M.acmYear And GW.acmWordNum=M.acmWordNum " _
+                & vbCrLf & "  Left Join RptGroupWordNum GW On GW.acmYear=M.acmYear And GW.acmWordNum=IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) " _
                 & vbCrLf
 
         If DDLRptName.SelectedValue = "6" Then
@@ -539,7 +545,7 @@ Public Class FrmListRptDtl
                             & vbCrLf & "                           And IsNull(PV1.acpPayNo1,0)= R6.acpPayNo1 And R6.acvSubNo1=IsNull(PV1.acvSubNo1, 0)  " _
                             & vbCrLf
         ElseIf DDLRptName.SelectedValue = "7" Then
-            strSql = strSql & " Left Join Report7 R7 On PV.acmYear=R7.acmYear And IsNull(PV.acmNo, PV.acmNo)=IsNull(R7.acmNoPrv, R7.acmNo) And R7.acvNo=IsNull(PV.acvNo,0) " _
+            strSql = strSql & " Left Join Report7 R7 On PV.acmYear=R7.acmYear And IsNull(PV.acmNoPrv, PV.acmNo)=IsNull(R7.acmNoPrv, R7.acmNo) And R7.acvNo=IsNull(PV.acvNo,0) " _
                             & vbCrLf & "                           And IsNull(PV.acmNo1,0)= R7.acmNo1 And  R7.acvNo1=IsNull(PV.acvNo1,0) " _
                             & vbCrLf & "                           And IsNull(PV.acmNo2,0)= R7.acmNo2 And  R7.acvNo2=IsNull(PV.acvNo2,0)" _
                             & vbCrLf & "                           And IsNull(PV.acpPayYear,0)= R7.acpPayYear And IsNull(PV.acpPayNo,0)= R7.acpPayNo And R7.acvSubNo= IsNull(PV.acvSubNo,0) " _
@@ -559,6 +565,15 @@ Public Class FrmListRptDtl
         End If
         If Me.DDLPlanName.SelectedValue <> "" Then
             strSql &= " And IsNull(PV1.acvPlanCode, PV.acvPlanCode) Like  @parPlanCode "
+        End If
+        If Me.DDLOul.SelectedValue <> Nothing Then
+            strSql &= " And IsNull(PV1.acvOutlayCode, PV.acvOutlayCode) Like  @parOulCode "
+        End If
+        If Me.TBBDate.Text <> Nothing Then
+            strSql &= " And PV.acvDate >= @SDate "
+        End If
+        If Me.TBEDate.Text <> Nothing Then
+            strSql &= " And PV.acvDate <= @EDate "
         End If
 
         If DDLRptName.SelectedValue = "6" And DDLStatus.SelectedValue <> "" Then
@@ -602,6 +617,9 @@ Public Class FrmListRptDtl
 
         If DDLBgtDepName.SelectedValue <> Nothing Then
             strSql &= "  And  IsNull(P.acpBgtUnitNo,'') =@parAcmBgtDepCode  "
+        End If
+        If DDLWorkDepName.SelectedValue <> Nothing Then
+            strSql &= " And IsNull(M.acmWorkUnitNo,'') = @parAcmWorkDepCode "
         End If
 
         If Me.TBAcmMemo.Text <> Nothing Then
@@ -658,11 +676,11 @@ Public Class FrmListRptDtl
                 End If
 
                 If Defense_XSS.XSSHtmlEncode(Me.TBAcmMemo.Text) <> Nothing Then
-                    .Add(New SqlParameter("@parAcmMemo", "%" & Defense_XSS.XSSHtmlEncode(Me.TBAcmMemo.Text) & "%"))
+                    .Add(New SqlParameter("@parAcmMemo", "%" & Me.TBAcmMemo.Text & "%"))
                 End If
 
                 If Trim(TBPayName.Text) <> "" Then
-                    .Add(New SqlParameter("@parAcpPayName", "%" & Defense_XSS.XSSHtmlEncode(TBPayName.Text) & "%"))
+                    .Add(New SqlParameter("@parAcpPayName", "%" & TBPayName.Text & "%"))
                 End If
 
                 If Defense_XSS.XSSHtmlEncode(DDLStatus.SelectedValue) <> "" Then
@@ -671,13 +689,13 @@ Public Class FrmListRptDtl
             End With
 
         End With
-        ' On failure the message is shown and the function returns Nothing. The connection is
-        ' closed either way.
+        ' On failure the message is shown and the function returns an empty table. The connection
+        ' is closed either way.
         Try
             Return ToolsFun.MsDbFun.GetDbTable(cm)
         Catch ex As Exception
             ToolsFun.WebMsgFun.Show(ex.Message)
-            Exit Function
+            Return New DataTable
         Finally
             ToolsFun.MsDbFun.CloseConn(cn)
         End Try

@@ -76,9 +76,9 @@ Partial Public Class WebForm1
         Try
             GetDbTable(strSql)
         Catch ex As SqlClient.SqlException
-            ' A SqlException with this code makes the table be created. Any other exception is
-            ' swallowed, and the page continues without the table.
-            If ex.ErrorCode = "-2146232060" Then
+            ' A SqlException with number 208, a missing table, makes the table be created. Any
+            ' other exception is swallowed, and the page continues without the table.
+            If ex.Number = 208 Then
                 strSql = GetCreateGroupWordNumTableSql()
                 GetDbExec(strSql)
             End If
@@ -347,14 +347,18 @@ Partial Public Class WebForm1
                 End If
                 If TBAcmMemo.Text <> Nothing Then
                     ' Wrapped in % so the memo matches anywhere in the text.
-                    .Add(New SqlClient.SqlParameter("@parAcmMemo", "%" & InformationSecurityDefense.XSSHtmlEncode(TBAcmMemo.Text) & "%"))
+                    .Add(New SqlClient.SqlParameter("@parAcmMemo", "%" & TBAcmMemo.Text & "%"))
                 End If
                 If Trim(TBPayName.Text) <> "" Then
-                    .Add(New SqlClient.SqlParameter("@parAcpPayName", "%" & InformationSecurityDefense.XSSHtmlEncode(TBPayName.Text) & "%"))
+                    .Add(New SqlClient.SqlParameter("@parAcpPayName", "%" & TBPayName.Text & "%"))
                 End If
             End With
         End With
+        Try
             Return GetDbTable(dbcSave)
+        Finally
+            CloseConn(sqlConn)
+        End Try
     End Function
 
     Private Sub DataGrid1_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid1.ItemDataBound
@@ -381,11 +385,11 @@ Partial Public Class WebForm1
 
         ' Rounds up to whole pages and clamps the index when the new result is shorter. For
         ' example, 45 rows at PageSize 20 give 3 pages, so a request for page index 5 shows
-        ' index 2.
+        ' index 2. With no rows, index 0 is shown.
         Dim intPageCount As Integer = dtbColumn.Rows.Count \ DataGrid1.PageSize
         If dtbColumn.Rows.Count Mod DataGrid1.PageSize > 0 Then intPageCount += 1
         If e.NewPageIndex > intPageCount - 1 Then
-            DataGrid1.CurrentPageIndex = intPageCount - 1
+            DataGrid1.CurrentPageIndex = Math.Max(intPageCount - 1, 0)
         End If
         DataGrid1.DataSource = dtbColumn
         DataGrid1.DataBind()
@@ -457,6 +461,7 @@ End Sub
                 End If
             End If
         Next
+        CloseConn(sqlConn)
     End Sub
 
     ''' <summary>
@@ -495,11 +500,12 @@ End Sub
                               "       Then '1' Else '0' End) As  DefFlag " & vbCrLf & _
                               "   , IsNull(R7.acmMemo, IsNull(P1.acpMemo, P.acpMemo)) As acmMemo " & vbCrLf
         End If
-        ' P.acmNo is matched to PV.acmNoPrv when that is set, otherwise to PV.acmNo. Both
-        ' tables are limited to the default year.
+        ' P.acmNo is matched to PV.acmNoPrv when that is set, otherwise to PV.acmNo, and the
+        ' sub-case, payment year and payment number to the line's. Both tables are limited to
+        ' the default year.
         strSQL = strSQL & " From (actPay P Join actPayVisa PV On P.acmYear =@parAcmYear And PV.acmYear= @parAcmYear " & vbCrLf & _
                           " And P.acmYear =PV.acmYear And P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) " & vbCrLf & _
-                          " And P.acpPayNo=PV.acpPayNo And P.acpPayNo=PV.acpPayNo) " & vbCrLf & _
+                          " And P.acpPayNo=PV.acpPayNo And IsNull(P.acmNo1,0)=PV.acmNo1 And IsNull(P.acpPayYear,0)=PV.acpPayYear) " & vbCrLf & _
                           " Left Join ( actPay1 P1 Join actPayVisa1 PV1 On P1.acmYear =@parAcmYear And PV1.acmYear = @parAcmYear " & vbCrLf & _
                           "             And P1.acmYear =PV1.acmYear And P1.acmNo=IsNull(PV1.acmNoPrv, PV1.acmNo) And P1.acpPayNo=PV1.acpPayNo " & vbCrLf & _
                           "             And P1.acpPayNo1=PV1.acpPayNo1 ) " & vbCrLf & _
@@ -510,7 +516,7 @@ End Sub
                           "  Left Join actMain M On M.acmYear=IsNull(PV1.acmYear, PV.acmYear) And M.acmNo=IsNull(IsNull(PV1.acmNoPrv, PV1.acmNo), IsNull(PV.acmNoprv, PV.acmNo)) " & vbCrLf & _
                           "  Left Join codPlanCode PN On PN.codCodever =IsNull(PV1.acvOutlayYear, PV.acvOutlayYear) and PN.plnPlanCode = IsNull(PV1.acvPlanCode, PV.acvPlanCode) " & vbCrLf & _
                           "  Left Join codOutlayCode O On   O.codCodever =IsNull(PV1.acvOutlayYear, PV.acvOutlayYear) and O.oulOutlayCode = IsNull(PV1.acvOutlayCode, PV.acvOutlayCode)  " & vbCrLf & _
-                          "  Left Join RptGroupWordNum GW On GW.acmYear=M.acmYear And GW.acmWordNum=M.acmWordNum " & vbCrLf
+                          "  Left Join RptGroupWordNum GW On GW.acmYear=M.acmYear And GW.acmWordNum=IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) " & vbCrLf
         If DDLRptName.SelectedValue = "6" Then
             strSQL = strSQL & " Left Join Report6 R6 On PV.acmYear=R6.acmYear And IsNull(PV.acmNoPrv, PV.acmNo)=IsNull(R6.acmNoPrv, R6.acmNo) And R6.acvNo=0 " & vbCrLf & _
                               "                           And IsNull(PV.acmNo1,0)=IsNull(NullIF(R6.acmNo1, 0), IsNull(PV.acmNo1,0)) And R6.acvNo1=0 " & vbCrLf & _
@@ -533,6 +539,18 @@ End Sub
             strSQL = strSQL & " And IsNull(PV1.acvOutlayCode, PV.acvOutlayCode) Like '0251%'  "
         ElseIf DDLRptName.SelectedValue = "7" Then
             strSQL = strSQL & " And IsNull(PV1.acvOutlayCode, PV.acvOutlayCode) Like '04%'  "
+        End If
+        If DDLOul.SelectedValue <> Nothing Then
+            strSQL = strSQL & " And IsNull(PV1.acvOutlayCode, PV.acvOutlayCode) Like  @parOulCode "
+        End If
+        If DDLPlanName.SelectedValue <> Nothing Then
+            strSQL = strSQL & " And IsNull(PV1.acvPlanCode, PV.acvPlanCode) Like  @parPlanCode "
+        End If
+        If TBBDate.Text <> Nothing Then
+            strSQL = strSQL & " And PV.acvDate >= @SDate "
+        End If
+        If TBEDate.Text <> Nothing Then
+            strSQL = strSQL & " And PV.acvDate <= @EDate "
         End If
         ' Must stay identical to the report 6 DefFlag expression in this method's select list.
         If InformationSecurityDefense.XSSHtmlEncode(DDLRptName.SelectedValue) = "6" AndAlso InformationSecurityDefense.XSSHtmlEncode(DDLStatus.SelectedValue) <> "" Then
@@ -577,6 +595,9 @@ End Sub
 
         If DDLBgtDepName.SelectedValue <> Nothing Then
             strSQL = strSQL & "  And  IsNull(P.acpBgtUnitNo,'') =@parAcmBgtDepCode  "
+        End If
+        If DDLWorkDepName.SelectedValue <> Nothing Then
+            strSQL = strSQL & " And IsNull(M.acmWorkUnitNo,'') = @parAcmWorkDepCode "
         End If
         If TBAcmMemo.Text <> Nothing Then
             If DDLRptName.SelectedValue = "6" Then
@@ -633,22 +654,23 @@ End Sub
                     .Add(New SqlClient.SqlParameter("@parAcmWordNum", InformationSecurityDefense.XSSHtmlEncode(TBAcmWordNum.Text)))
                 End If
                 If InformationSecurityDefense.XSSHtmlEncode(TBAcmMemo.Text) <> Nothing Then
-                    .Add(New SqlClient.SqlParameter("@parAcmMemo", "%" & InformationSecurityDefense.XSSHtmlEncode(TBAcmMemo.Text) & "%"))
+                    .Add(New SqlClient.SqlParameter("@parAcmMemo", "%" & TBAcmMemo.Text & "%"))
                 End If
                 If Trim(TBPayName.Text) <> "" Then
-                    .Add(New SqlClient.SqlParameter("@parPayName", "%" & InformationSecurityDefense.XSSHtmlEncode(TBPayName.Text) & "%"))
+                    .Add(New SqlClient.SqlParameter("@parPayName", "%" & TBPayName.Text & "%"))
                 End If
 
             End With
         End With
-        ' On failure the message is shown and the function returns Nothing. The connection is
-        ' closed in every case.
+        ' On failure the message is shown and the function returns an empty table. The
+        ' connection is closed in every case.
         Try
             dtbReport = GetDbTable(dbcSave)
             Return dtbReport
         Catch ex As Exception
             Call ToolsFun.WebMsgFun.Show(ex.Message)
             '回傳錯誤訊息
+            Return New DataTable
         Finally
             '關閉連線
             CloseConn(sqlConn)

@@ -54,6 +54,8 @@ Public Class PageTests
         Dim browser As Browser = Browser.Open(strPage, 115)
         Assert.Equal({"W001 1200", "W001 300", "W002 450"}, Print(browser))
         Assert.Equal({"W003 700", "W004 800"}, Print(browser, "DDLRptName", "7"))
+        ' A line joins only the payment of its own sub-case and payment year.
+        Assert.Equal({"W101 100", "W101 200", "W101 300"}, Print(Browser.Open(strPage, 111)))
     End Sub
 
     <Theory, InlineData(ListPage), InlineData(RepoPage)>
@@ -61,6 +63,11 @@ Public Class PageTests
         Dim browser As Browser = Browser.Open(strPage, 115)
         Assert.Equal({"W001 1200", "W001 300", "W002 450"}, Print(browser, "CBShowType", "on"))
         Assert.Equal({"W004 800"}, Print(browser, "CBShowType", "on", "DDLRptName", "7"))
+        browser = Browser.Open(strPage, 111)
+        ' A line joins only the payment of its own sub-case and payment year.
+        Assert.Equal({"W101 100", "W101 200", "W101 300"}, Print(browser, "CBShowType", "on"))
+        ' A report 7 answer keyed by the previous case number is found, with its memo.
+        Assert.Equal({"W102 400"}, Print(browser, "CBShowType", "on", "DDLRptName", "7", "TBAcmMemo", "前案"))
     End Sub
 
     <Theory, InlineData(ListPage), InlineData(RepoPage)>
@@ -84,6 +91,10 @@ Public Class PageTests
         Assert.Equal({"W001 1200"}, Print(browser, "DDLWorkDepName", "", "TBPayName", "甲"))
         Assert.Equal({"W003 700"}, Print(browser, "TBPayName", "", "DDLRptName", "7", "TBAcmMemo", "說明"))
         Assert.Equal({"W002 450"}, Print(browser, "DDLRptName", "6", "TBAcmMemo", "", "CBShowType", "on", "DDLBgtDepName", "A02"))
+        Assert.Equal({"W002 450"}, Print(browser, "DDLBgtDepName", "", "DDLOul", "115:02510200"))
+        Assert.Equal({"W001 1200", "W001 300"}, Print(browser, "DDLOul", "", "DDLPlanName", "115:P01"))
+        Assert.Equal({"W001 1200", "W001 300"}, Print(browser, "DDLPlanName", "", "DDLWorkDepName", "A01"))
+        Assert.Equal({"W001 300"}, Print(browser, "DDLWorkDepName", "", "TBBDate", "115/03/02", "TBEDate", "115/03/02"))
     End Sub
 
     <Theory, InlineData(ListPage), InlineData(RepoPage)>
@@ -125,6 +136,11 @@ Public Class PageTests
         Print(browser)
         browser.Post(Fields("TBMoney", "500"), strTarget:=PagerTarget(browser, "2"))
         Assert.Equal(6, browser.Lines().Length)
+        ' Results that have shrunk to none show the grid's first page, empty.
+        Print(browser, "TBMoney", "")
+        browser.Post(Fields("TBMoney", "999"), strTarget:=PagerTarget(browser, "2"))
+        Assert.Matches("<table[^>]*id=""DataGrid1""", browser.Html)
+        Assert.Empty(browser.Lines())
     End Sub
 
     <Theory>
@@ -155,6 +171,12 @@ Public Class PageTests
         browser.Post(Fields(browser.GroupBox("W201").Name, "W201"), "BtnSave")
         Print(browser, "TBAcmWordNum", "")
         Assert.Equal("", browser.GroupBox("W201").Text)
+        ' With the box checked a row shows its document's top number, and the group saved for it.
+        Print(browser, "CBShowType", "on")
+        browser.Post(Fields(browser.GroupBox("T204").Name, "G4"), "BtnSave")
+        Print(browser)
+        Assert.Equal("G4", browser.GroupBox("T204").Text)
+        browser.Post(Fields(browser.GroupBox("T204").Name, ""), "BtnSave")
     End Sub
 
     <Theory, InlineData(ListPage), InlineData(RepoPage)>

@@ -1,5 +1,6 @@
 -- The tests' data. Year 115: the filters; 114: a past year with no data; 113: paging and the
--- row links (amount 500); 112: saving group numbers.
+-- row links (amount 500); 112: saving group numbers; 111: payments sharing a number, and a report 7
+-- answer keyed by the previous case number.
 INSERT INTO codDepartment (depNo, depName) VALUES ('A01', N'甲機關'), ('A02', N'乙機關');
 INSERT INTO codPlanCode (codCodeVer, plnPlanCode, plnPlanName) VALUES (115, 'P01', N'計畫一'), (115, 'P02', N'計畫二');
 INSERT INTO codOutlayCode (codCodeVer, plnPlanCode, oulOutlayCode, oulOutlayName) VALUES
@@ -9,9 +10,13 @@ INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmKidNum, acmBgtUnitNo, acmWor
     (115, 4, 'W004', 'Normal', 'A01', 'A01'), (113, 1, 'W301', 'Other', 'A01', 'A01'), (113, 2, 'W302', 'Normal', 'A01', 'A01'),
     (113, 3, 'W303', 'Normal', 'A01', 'A01'), (113, 4, 'W304', 'Normal', 'A01', 'A01'), (113, 5, 'W305', 'Normal', 'A01', 'A01'),
     (113, 6, 'W306', 'Normal', 'A01', 'A01'), (112, 1, 'W201', 'Normal', 'A01', 'A01'), (112, 2, 'W202', 'Normal', 'A01', 'A01'),
-    (112, 3, 'W203', 'Normal', 'A01', 'A01');
+    (112, 3, 'W203', 'Normal', 'A01', 'A01'), (112, 4, 'W204', 'Normal', 'A01', 'A01'), (111, 1, 'W101', 'Normal', 'A01', 'A01'),
+    (111, 2, 'W102', 'Normal', 'A01', 'A01');
+UPDATE actMain SET acmTopWordNum = 'T204' WHERE acmYear = 112 AND acmNo = 4;
 INSERT INTO actPay (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo, acpPayName, acpBgtUnitNo) VALUES
-    (115, 1, 0, 115, 1, N'受款人甲', 'A01'), (115, 1, 0, 115, 2, '', 'A01'), (115, 2, 0, 115, 1, N'受款人乙', 'A02'), (115, 4, 0, 115, 1, N'受款人丁', 'A01');
+    (115, 1, 0, 115, 1, N'受款人甲', 'A01'), (115, 1, 0, 115, 2, '', 'A01'), (115, 2, 0, 115, 1, N'受款人乙', 'A02'), (115, 4, 0, 115, 1, N'受款人丁', 'A01'),
+    (112, 4, 0, 112, 1, N'受款人戊', 'A01'), (111, 1, 0, 111, 1, N'受款人甲', 'A01'), (111, 1, 1, 111, 1, N'受款人乙', 'A01'),
+    (111, 1, 0, 110, 1, N'受款人丙', 'A01'), (111, 2, 0, 111, 1, N'受款人丁', 'A01');
 INSERT INTO actPayVisa (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvOutlayYear, acvPlanCode,
     acvOutlayCode, acvMoney, acvExchNo, acvDate) VALUES
     (115, 1, 0, 0, 0, 0, 0, 115, 1, 0, 115, 'P01', '02510100', 1200, 'X01', '2026-03-01'),
@@ -35,7 +40,14 @@ INSERT INTO actPayVisa (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, a
     (112, 1, 0, 0, 0, 0, 0, 0, 0, 0, 112, 'P01', '02510100', 100, 'Z01', '2023-05-01'),
     (112, 2, 0, 0, 0, 0, 0, 0, 0, 0, 112, 'P01', '02510100', 200, 'Z02', '2023-05-01'),
     (112, 2, 1, 0, 0, 0, 0, 0, 0, 0, 112, 'P01', '02510100', 210, 'Z03', '2023-05-01'),
-    (112, 3, 0, 0, 0, 0, 0, 0, 0, 0, 112, 'P01', '02510100', 300, 'Z04', '2023-05-01');
+    (112, 3, 0, 0, 0, 0, 0, 0, 0, 0, 112, 'P01', '02510100', 300, 'Z04', '2023-05-01'),
+    (112, 4, 0, 0, 0, 0, 0, 112, 1, 0, 112, 'P01', '02510100', 400, 'Z05', '2023-05-01'),
+    (111, 1, 0, 0, 0, 0, 0, 111, 1, 0, 111, 'P01', '02510100', 100, 'V01', '2022-05-01'),
+    (111, 1, 0, 1, 0, 0, 0, 111, 1, 0, 111, 'P01', '02510100', 200, 'V02', '2022-05-01'),
+    (111, 1, 0, 0, 0, 0, 0, 110, 1, 0, 111, 'P01', '02510100', 300, 'V03', '2022-05-01');
+INSERT INTO actPayVisa (acmYear, acmNo, acmNoPrv, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvOutlayYear,
+    acvPlanCode, acvOutlayCode, acvMoney, acvExchNo, acvDate) VALUES
+    (111, 3, 2, 0, 0, 0, 0, 0, 111, 1, 0, 111, 'P01', '04010000', 400, 'V04', '2022-05-01');
 INSERT INTO actPayVisa1 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1,
     acvOutlayYear, acvPlanCode, acvOutlayCode, acvMoney, acvExchNo) VALUES
     (113, 2, 0, 0, 0, 0, 0, 113, 1, 0, 1, 0, 113, 'P01', '02510100', 500, 'Y02');
@@ -45,3 +57,6 @@ INSERT INTO Report6 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpP
 INSERT INTO Report7 (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1,
     subsidy_y, finish_n, bgt_y, check_n, acmMemo) VALUES
     (115, 3, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 'Y', 'Y', 'Y', 'Y', N'報表七說明');
+INSERT INTO Report7 (acmYear, acmNo, acmNoPrv, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1,
+    subsidy_y, finish_n, bgt_y, check_n, acmMemo) VALUES
+    (111, 3, 2, 0, 0, 0, 0, 0, 111, 1, 0, 0, 0, 'Y', 'Y', 'Y', 'Y', N'前案說明');

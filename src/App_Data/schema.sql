@@ -12,7 +12,8 @@ CREATE TABLE actMain (acmYear smallint NOT NULL, acmNo int NOT NULL, acmWordNum 
 CREATE TABLE actMain1 (acmYear smallint NOT NULL, acmNo int NOT NULL, acmNo1 int NOT NULL, acmBgtUnitNo varchar(10) NULL,
     acmWorkUnitNo varchar(10) NULL, acmMemo nvarchar(255) NULL, PRIMARY KEY (acmYear, acmNo, acmNo1));
 CREATE TABLE actPay (acmYear smallint NOT NULL, acmNo int NOT NULL, acmNo1 int NULL, acpPayYear smallint NULL, acpPayNo int NOT NULL,
-    acpPayName nvarchar(100) NULL, acpBgtUnitNo varchar(10) NULL, acpMemo nvarchar(255) NULL, PRIMARY KEY (acmYear, acmNo, acpPayNo));
+    acpPayName nvarchar(100) NULL, acpBgtUnitNo varchar(10) NULL, acpMemo nvarchar(255) NULL,
+    UNIQUE (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo));
 CREATE TABLE actPay1 (acmYear smallint NOT NULL, acmNo int NOT NULL, acpPayNo int NOT NULL, acpPayNo1 int NOT NULL,
     acpMemo nvarchar(255) NULL, PRIMARY KEY (acmYear, acmNo, acpPayNo, acpPayNo1));
 CREATE TABLE actPayVisa (acmYear smallint NOT NULL, acmNo int NOT NULL, acmNoPrv int NULL, acvNo int NOT NULL, acmNo1 int NOT NULL,

@@ -116,6 +116,7 @@ Namespace Global.DB.DALRIVIKFun.DAT
                 & " Left Join actPayVisa1 PV1 On PV1.acmYear=PV.acmYear And PV1.acmNo=PV.acmNo And PV1.acvNo=PV.acvNo And PV1.acmNo1=PV.acmNo1 And PV1.acvNo1=PV.acvNo1 " & vbCrLf _
                 & "      And PV1.acmNo2=PV.acmNo2 And PV1.acvNo2=PV.acvNo2 And PV1.acpPayYear=PV.acpPayYear And PV1.acpPayNo=PV.acpPayNo And PV1.acvSubNo=PV.acvSubNo " & vbCrLf _
                 & " Left Join actPay P On P.acmYear=PV.acmYear And P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) And P.acpPayNo=PV.acpPayNo " & vbCrLf _
+                & "      And IsNull(P.acmNo1,0)=PV.acmNo1 And IsNull(P.acpPayYear,0)=PV.acpPayYear " & vbCrLf _
                 & " Left Join actMain M On M.acmYear=PV.acmYear And M.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) " & vbCrLf _
                 & " Where PV.acmYear = @parYear "
             cm.Parameters.AddWithValue("@parYear", intYear)

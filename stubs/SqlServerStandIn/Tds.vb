@@ -96,7 +96,8 @@ End Class
 
 ''' <summary>
 ''' Reads the parameters of an RPC request: name and value, for the types INTN, BITN, FLTN,
-''' DATETIMN (as text, the form SQLite compares), NVARCHAR and NCHAR, PLP included, and NTEXT.
+''' DATETIMN (as text, the form SQLite compares: a date at midnight as "yyyy-MM-dd", so that it
+''' equals a date stored so), NVARCHAR and NCHAR, PLP included, and NTEXT.
 ''' </summary>
 Class TdsReader
     Private ReadOnly aryData As Byte()
@@ -167,7 +168,7 @@ Class TdsReader
                 Dim dtmValue As Date = If(intLength = 4,
                     New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(aryData, intPos)).AddMinutes(BitConverter.ToUInt16(aryData, intPos + 2)),
                     New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(aryData, intPos)).AddMilliseconds(BitConverter.ToUInt32(aryData, intPos + 4) * 10 / 3))
-                Return dtmValue.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+                Return dtmValue.ToString(If(dtmValue.TimeOfDay = TimeSpan.Zero, "yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss"), CultureInfo.InvariantCulture)
             Case Else
                 Select Case intLength
                     Case 1 : Return CLng(aryData(intPos))
