@@ -402,26 +402,25 @@ Protected Sub DataGrid1_SelectedIndexChanged(sender As Object, e As EventArgs) H
 End Sub
     ''' <summary>
     ''' The target page follows the deepest nonzero key, checked in the order payNo1, payNo,
-    ''' acmNo2, acmNo1. For an Integer, Not x &lt;= Nothing means x &gt; 0. For example, only
-    ''' acmNo1 = 2 leads to FrmCaseSubApply. A kid number of "other", in any case, always leads
-    ''' to FrmOtherApply.
+    ''' acmNo2, acmNo1. For example, only acmNo1 = 2 leads to FrmCaseSubApply. A kid number of
+    ''' "other", in any case, always leads to FrmOtherApply.
     ''' </summary>
-    Public Function GetUrlTxt(ByVal parAcmWordNum As String, ByVal parAcmKidNum As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, Optional ByVal parAcmNo1 As Integer = Nothing _
-                           , Optional ByVal parAcmNo2 As Integer = Nothing, Optional ByVal parAcpPayYear As Integer = Nothing _
-                           , Optional ByVal parAcpPayNo As Integer = Nothing, Optional ByVal parAcpPayNo1 As Integer = Nothing) As String
+    Public Function GetUrlTxt(ByVal parAcmWordNum As String, ByVal parAcmKidNum As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, Optional ByVal parAcmNo1 As Integer = 0 _
+                           , Optional ByVal parAcmNo2 As Integer = 0, Optional ByVal parAcpPayYear As Integer = 0 _
+                           , Optional ByVal parAcpPayNo As Integer = 0, Optional ByVal parAcpPayNo1 As Integer = 0) As String
         Dim NewUrl1 As String
         Dim UrlChk As String = LCase(parAcmKidNum)
         Select Case UrlChk
             Case "other"
                 NewUrl1 = "~/Pay/FrmOtherApply.aspx?MenuID=1332&"
             Case Else
-                If Not parAcpPayNo1 <= Nothing Then
+                If parAcpPayNo1 > 0 Then
                     NewUrl1 = "~/Pay/FrmOffSet.aspx?MenuID=1333&"
-                ElseIf Not parAcpPayNo <= Nothing Then
+                ElseIf parAcpPayNo > 0 Then
                     NewUrl1 = "~/Pay/FrmCaseApply.aspx?MenuID=1331&"
-                ElseIf Not parAcmNo2 <= Nothing Then
+                ElseIf parAcmNo2 > 0 Then
                     NewUrl1 = "~/Bid/FrmCaseBid.aspx?MenuID=1323&"
-                ElseIf Not parAcmNo1 <= Nothing Then
+                ElseIf parAcmNo1 > 0 Then
                     NewUrl1 = "~/Act/FrmCaseSubApply.aspx?MenuID=1322&"
                 Else
                     NewUrl1 = "~/Act/FrmCaseApply.aspx?MenuID=1321&"
