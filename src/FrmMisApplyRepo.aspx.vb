@@ -408,32 +408,31 @@ End Sub
     Public Function GetUrlTxt(ByVal parAcmWordNum As String, ByVal parAcmKidNum As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, Optional ByVal parAcmNo1 As Integer = 0 _
                            , Optional ByVal parAcmNo2 As Integer = 0, Optional ByVal parAcpPayYear As Integer = 0 _
                            , Optional ByVal parAcpPayNo As Integer = 0, Optional ByVal parAcpPayNo1 As Integer = 0) As String
-        Dim NewUrl1 As String
-        Dim UrlChk As String = LCase(parAcmKidNum)
-        Select Case UrlChk
+        Dim strHref As String
+        Select Case LCase(parAcmKidNum)
             Case "other"
-                NewUrl1 = "~/Pay/FrmOtherApply.aspx?MenuID=1332&"
+                strHref = "~/Pay/FrmOtherApply.aspx?MenuID=1332&"
             Case Else
                 If parAcpPayNo1 > 0 Then
-                    NewUrl1 = "~/Pay/FrmOffSet.aspx?MenuID=1333&"
+                    strHref = "~/Pay/FrmOffSet.aspx?MenuID=1333&"
                 ElseIf parAcpPayNo > 0 Then
-                    NewUrl1 = "~/Pay/FrmCaseApply.aspx?MenuID=1331&"
+                    strHref = "~/Pay/FrmCaseApply.aspx?MenuID=1331&"
                 ElseIf parAcmNo2 > 0 Then
-                    NewUrl1 = "~/Bid/FrmCaseBid.aspx?MenuID=1323&"
+                    strHref = "~/Bid/FrmCaseBid.aspx?MenuID=1323&"
                 ElseIf parAcmNo1 > 0 Then
-                    NewUrl1 = "~/Act/FrmCaseSubApply.aspx?MenuID=1322&"
+                    strHref = "~/Act/FrmCaseSubApply.aspx?MenuID=1322&"
                 Else
-                    NewUrl1 = "~/Act/FrmCaseApply.aspx?MenuID=1321&"
+                    strHref = "~/Act/FrmCaseApply.aspx?MenuID=1321&"
                 End If
         End Select
 
-        Dim Urlpart2 As String
+        Dim strPara As String
 
-        Urlpart2 = "acmkidnum=" & parAcmKidNum & "&acmwordnum=" & parAcmWordNum _
+        strPara = "acmkidnum=" & parAcmKidNum & "&acmwordnum=" & parAcmWordNum _
             & "&acmyear=" & parAcmYear & "&acmno=" & parAcmNo _
             & "&acmno1=" & parAcmNo1 & "&acmno2=" & parAcmNo2 _
             & "&acppayyear=" & parAcpPayYear & "&acppayno=" & parAcpPayNo & "&acppayno1=" & parAcpPayNo1
-        Return NewUrl1 & Urlpart2
+        Return strHref & strPara
     End Function
 
     Protected Sub BtnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnSave.Click
