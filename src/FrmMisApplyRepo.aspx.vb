@@ -439,21 +439,21 @@ End Sub
         Dim intI As Integer
         Dim sqlConn As SqlClient.SqlConnection = NewConn()
         Dim strSql As String
-        Dim HideValue As TextBox
+        Dim TBdgGroupWordNum As TextBox
         For intI = 0 To DataGrid1.Items.Count - 1
-            HideValue = CType(DataGrid1.Items(intI).FindControl("TBdgGroupWordNum"), TextBox)
+            TBdgGroupWordNum = CType(DataGrid1.Items(intI).FindControl("TBdgGroupWordNum"), TextBox)
             ' Hidden boxes are skipped, so each document number in column 6 is written once
             ' per page. ToolTip holds the value the box started with, and only rows whose text
             ' differs from it are written.
-            If HideValue.Visible = True Then
-                If Trim(HideValue.Text) <> Trim(HideValue.ToolTip) Then
+            If TBdgGroupWordNum.Visible = True Then
+                If Trim(TBdgGroupWordNum.Text) <> Trim(TBdgGroupWordNum.ToolTip) Then
                     ' Deleting first lets a row's grouping be changed or removed. A blank box,
                     ' or one equal to the row's own number, only deletes. For example, typing
                     ' A100 on row A123 stores (year, A100, A123).
                     strSql = " Delete From RptGroupWordNum Where acmYear= " & intDefYear & " And acmWordNum='" & Replace(DataGrid1.Items(intI).Cells(6).Text, "'", "''") & "'" & vbCrLf & _
                              "; " & vbCrLf
-                    If Trim(HideValue.Text) <> "" AndAlso Trim(HideValue.Text) <> DataGrid1.Items(intI).Cells(6).Text Then
-                        strSql &= " Insert RptGroupWordNum (acmYear, grpWordNum, acmWordNum) Values(" & intDefYear & ", '" & Replace(HideValue.Text, "'", "''") & "', '" & Replace(DataGrid1.Items(intI).Cells(6).Text, "'", "''") & "')  "
+                    If Trim(TBdgGroupWordNum.Text) <> "" AndAlso Trim(TBdgGroupWordNum.Text) <> DataGrid1.Items(intI).Cells(6).Text Then
+                        strSql &= " Insert RptGroupWordNum (acmYear, grpWordNum, acmWordNum) Values(" & intDefYear & ", '" & Replace(TBdgGroupWordNum.Text, "'", "''") & "', '" & Replace(DataGrid1.Items(intI).Cells(6).Text, "'", "''") & "')  "
                     End If
                     GetDbExec(strSql, , sqlConn)
                 End If
