@@ -166,12 +166,12 @@ Partial Public Class WebForm1
       
     End Sub
     Private Function LoadDataSet() As DataTable
-        Dim strSQL1 As String
+        Dim strDefTempTable As String
         Dim strSQL As String
         Dim sqlConn As SqlClient.SqlConnection = NewConn()
         ' The returned text is placed after From as the source DS. The same connection is
         ' given to the command below.
-        strSQL1 = CreatePayDetailTmpDT(InformationSecurityDefense.XSSHtmlEncode(TBEDate.Text), , intDefYear _
+        strDefTempTable = CreatePayDetailTmpDT(InformationSecurityDefense.XSSHtmlEncode(TBEDate.Text), , intDefYear _
                   , InformationSecurityDefense.XSSHtmlEncode(DDLOul.SelectedValue), InformationSecurityDefense.XSSHtmlEncode(DDLPlanName.SelectedValue), , , InformationSecurityDefense.XSSHtmlEncode(DDLBgtDepName.SelectedValue) _
                   , InformationSecurityDefense.XSSHtmlEncode(DDLWorkDepName.SelectedValue), InformationSecurityDefense.XSSHtmlEncode(DDLRptName.SelectedValue), "##_TD", sqlConn)
         strSQL = " Select M.acmWordNum, DS.acmYear, DS.acmNo, DS.acmNoPrv, DS.acvNo " & vbCrLf &
@@ -204,7 +204,7 @@ Partial Public Class WebForm1
                       "   , IsNull(R7.acmMemo, DS.acmMemo) As acmMemo " & vbCrLf
         End If
         strSQL &= "   From   " & vbCrLf &
-                 "              " & strSQL1 & "   DS " & vbCrLf &
+                 "              " & strDefTempTable & "   DS " & vbCrLf &
                  "  Left Join codPlanCode P On P.codCodever =DS.acvOutlayYear and p.plnPlanCode = DS.acvPlanCode " & vbCrLf &
                  "  Left Join codOutlayCode O On   O.codCodever =DS.acvOutlayYear and O.oulOutlayCode = DS.acvOutlaycode " & vbCrLf &
                  "  Left Join actMain M on M.acmYear=DS.acmYear and M.acmNo=ds.acmNoPrv " & vbCrLf &
@@ -299,8 +299,8 @@ Partial Public Class WebForm1
             End If
         End If
 
-        Dim dbcSave As New SqlClient.SqlCommand
-        With dbcSave
+        Dim dbcSelect As New SqlClient.SqlCommand
+        With dbcSelect
             .CommandText = strSQL
             .Connection = sqlConn
             .CommandType = CommandType.Text
@@ -313,12 +313,12 @@ Partial Public Class WebForm1
                 End If
                 If TBBDate.Text <> Nothing Then
                     .Add(New SqlClient.SqlParameter("@SDate", SqlDbType.DateTime))
-                    dbcSave.Parameters("@SDate").Value = StrToDate(TBBDate.Text)
+                    dbcSelect.Parameters("@SDate").Value = StrToDate(TBBDate.Text)
 
                 End If
                 If TBEDate.Text <> Nothing Then
                     .Add(New SqlClient.SqlParameter("@EDate", SqlDbType.DateTime))
-                    dbcSave.Parameters("@EDate").Value = StrToDate(TBEDate.Text)
+                    dbcSelect.Parameters("@EDate").Value = StrToDate(TBEDate.Text)
                 End If
                 If DDLOul.SelectedValue <> Nothing Then
                     ' Only the code after the colon is used, followed by % for a prefix match.
@@ -355,7 +355,7 @@ Partial Public Class WebForm1
             End With
         End With
         Try
-            Return GetDbTable(dbcSave)
+            Return GetDbTable(dbcSelect)
         Finally
             CloseConn(sqlConn)
         End Try
@@ -609,9 +609,9 @@ End Sub
         ' other. ItemDataBound relies on this when it hides the repeated group boxes.
         strSQL = strSQL & " Order By IsNull(GW.grpWordNum,  IsNull(IsNull(M.acmTopWordNum, acmSourWordNum), M.acmWordNum)), P.acpPayName, " &
                           "PV.acmNo, PV.acvNo, PV.acmNo1, PV.acvNo1, PV.acmNo2, PV.acvNo2, PV.acpPayYear, PV.acpPayNo, PV.acvSubNo, PV1.acpPayNo1, PV1.acvSubNo "
-        Dim dbcSave As New SqlClient.SqlCommand
+        Dim dbcSelect As New SqlClient.SqlCommand
         Dim sqlConn As SqlClient.SqlConnection = NewConn()
-        With dbcSave
+        With dbcSelect
             .CommandText = strSQL
             .Connection = sqlConn
             .CommandType = CommandType.Text
@@ -622,11 +622,11 @@ End Sub
                 End If
                 If TBBDate.Text <> Nothing Then
                     .Add(New SqlClient.SqlParameter("@SDate", SqlDbType.DateTime))
-                    dbcSave.Parameters("@SDate").Value = StrToDate(TBBDate.Text)
+                    dbcSelect.Parameters("@SDate").Value = StrToDate(TBBDate.Text)
                 End If
                 If TBEDate.Text <> Nothing Then
                     .Add(New SqlClient.SqlParameter("@EDate", SqlDbType.DateTime))
-                    dbcSave.Parameters("@EDate").Value = StrToDate(TBEDate.Text)
+                    dbcSelect.Parameters("@EDate").Value = StrToDate(TBEDate.Text)
                 End If
                 If DDLOul.SelectedValue <> Nothing Then
                     If InformationSecurityDefense.XSSHtmlEncode(DDLOul.SelectedValue).IndexOf(":") > 0 Then
@@ -663,7 +663,7 @@ End Sub
         ' On failure the message is shown and the function returns an empty table. The
         ' connection is closed in every case.
         Try
-            dtbReport = GetDbTable(dbcSave)
+            dtbReport = GetDbTable(dbcSelect)
             Return dtbReport
         Catch ex As Exception
             Call ToolsFun.WebMsgFun.Show(ex.Message)
