@@ -80,9 +80,7 @@ Public Class FrmListRptDtl
         Catch sqlEx As SqlException
             '該SQL指令中未包含資料表[RptGroupWordNum] 欄位[
             If sqlEx.Number = 208 Then
-                Dim CreateGroupWordNumTable As String
-                CreateGroupWordNumTable = Me.GetCreateGroupWordNumTableSql()
-                ToolsFun.MsDbFun.GetDbExec(CreateGroupWordNumTable)
+                ToolsFun.MsDbFun.GetDbExec(Me.GetCreateGroupWordNumTableSql())
             End If
 
         Catch ex As Exception

@@ -106,7 +106,6 @@ Partial Public Class WebForm1
                  "       )  ON [PRIMARY]   " & vbCrLf & _
                  "  ;  " & vbCrLf
         GetCreateGroupWordNumTableSql = strSql
-        strSql = ""
     End Function
     Private Sub LoadPlanData()
         ' Adds 1911 back to form a Gregorian date: today's month and day in the default year.
@@ -468,7 +467,6 @@ End Sub
     ''' PV.x).
     ''' </summary>
     Private Function GetNewDataDT() As DataTable
-        Dim dtbReport As DataTable
         Dim strSQL As String = " Select PV.acmYear, PV.acmNo, PV.acmNoPrv, PV.acvNo, PV.acmNo1, PV.acvNo1, PV.acmNo2, PV.acvNo2, PV.acpPayYear, PV.acpPayNo, PV.acvSubNo, PV1.acpPayNo1, PV1.acvSubNo1 " & vbCrLf & _
                                "           , IsNull(PV1.acvPlanCode, PV.acvPlanCode) As acvPlanCode " & vbCrLf & _
                                "           , PN.plnPlanCode +' ' + PN.plnPlanName As PlanName " & vbCrLf & _
@@ -663,8 +661,7 @@ End Sub
         ' On failure the message is shown and the function returns an empty table. The
         ' connection is closed in every case.
         Try
-            dtbReport = GetDbTable(dbcSelect)
-            Return dtbReport
+            Return GetDbTable(dbcSelect)
         Catch ex As Exception
             Call ToolsFun.WebMsgFun.Show(ex.Message)
             '回傳錯誤訊息
