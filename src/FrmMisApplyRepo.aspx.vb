@@ -63,8 +63,8 @@ Partial Public Class WebForm1
                 TBEDate.Text = BaseBiz.WDateToCDate(Date.Today.Year & "/" & Date.Today.Month & "/" & DateTime.DaysInMonth(Date.Today.Year, Date.Today.Month))
             End If
 
-            Call SetItems(DDLBgtDepName, GetDepDT(, , , , , , , ), "......", Nothing, False, True)
-            Call SetItems(DDLWorkDepName, GetDepDT(, , , , , , , ), "......", Nothing, False, True)
+            Call SetItems(DDLBgtDepName, GetDepDT(), "......", Nothing, False, True)
+            Call SetItems(DDLWorkDepName, GetDepDT(), "......", Nothing, False, True)
             Call LoadPlanData()
             Call LoadOulData()
         End If
