@@ -31,10 +31,10 @@ Public Class FrmListRptDtl
                 Response.End()
             Else
                 If Not IsPostBack Then
-                    Dim Ary As String()
-                    Ary = Split(aryMenu("mnuMode") & "", "&")
-                    For I As Integer = 0 To UBound(Ary)
-                        Dim str As String = LCase(Split(Ary(I), "=")(0))
+                    Dim aryModes As String()
+                    aryModes = Split(aryMenu("mnuMode") & "", "&")
+                    For I As Integer = 0 To UBound(aryModes)
+                        Dim strMode As String = LCase(Split(aryModes(I), "=")(0))
                     Next
                 End If
             End If
