@@ -115,7 +115,7 @@ Public Class FrmListRptDtl
     Private Sub LoadPlanData()
         ' This is a Gregorian date with the default year and today's month and day. For example,
         ' year 113 on 10 March gives "2024/3/10".
-        Dim CurDate As String = CStr(intDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
+        Dim CurDate As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
         ToolsFun.WebDDListFun.SetItems(DDLPlanName, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(, intDefYear, , , CurDate, 1, ":", , 2), "......")
     End Sub
 
