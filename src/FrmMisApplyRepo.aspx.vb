@@ -118,16 +118,16 @@ Partial Public Class WebForm1
         '====翻頁時所有項次回復為未選取====
         DataGrid1.CurrentPageIndex = 0
         DataGrid1.SelectedIndex = -1
-        Dim dtbColumn As DataTable
+        Dim dtbReport As DataTable
         ' Checked reads the payment tables directly through GetNewDataDT. Unchecked uses the
         ' detail source built by CreatePayDetailTmpDT.
         If CBShowType.Checked = True Then
-            dtbColumn = GetNewDataDT()
+            dtbReport = GetNewDataDT()
           
         Else
-            dtbColumn = LoadDataSet()
+            dtbReport = LoadDataSet()
         End If
-        DataGrid1.DataSource = dtbColumn
+        DataGrid1.DataSource = dtbReport
         DataGrid1.DataBind()
 
        
@@ -374,23 +374,23 @@ Partial Public Class WebForm1
 
 
     Private Sub DataGrid1_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles DataGrid1.PageIndexChanged
-        Dim dtbColumn As DataTable
+        Dim dtbReport As DataTable
         DataGrid1.CurrentPageIndex = e.NewPageIndex
         If CBShowType.Checked = True Then
-            dtbColumn = GetNewDataDT()
+            dtbReport = GetNewDataDT()
         Else
-            dtbColumn = LoadDataSet()
+            dtbReport = LoadDataSet()
         End If
 
         ' Rounds up to whole pages and clamps the index when the new result is shorter. For
         ' example, 45 rows at PageSize 20 give 3 pages, so a request for page index 5 shows
         ' index 2. With no rows, index 0 is shown.
-        Dim intPageCount As Integer = dtbColumn.Rows.Count \ DataGrid1.PageSize
-        If dtbColumn.Rows.Count Mod DataGrid1.PageSize > 0 Then intPageCount += 1
+        Dim intPageCount As Integer = dtbReport.Rows.Count \ DataGrid1.PageSize
+        If dtbReport.Rows.Count Mod DataGrid1.PageSize > 0 Then intPageCount += 1
         If e.NewPageIndex > intPageCount - 1 Then
             DataGrid1.CurrentPageIndex = Math.Max(intPageCount - 1, 0)
         End If
-        DataGrid1.DataSource = dtbColumn
+        DataGrid1.DataSource = dtbReport
         DataGrid1.DataBind()
 
 
